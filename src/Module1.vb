@@ -416,7 +416,7 @@ Module Module1
         ' A GUID is the temporary referencia so that insert_dinero's lookup finds exactly this
         ' row. The update below then replaces it with the row's own referencia.
         Dim refx As String = Guid.NewGuid.ToString
-        Dim iddin As String = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), r("contrato"), 0, refx, hora.ToString("HH:mm:ss"), fec.ToString("yyyy-MM-dd"), "CONTRATO")
+        Dim iddin As Integer = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), r("contrato"), 0, refx, hora.ToString("HH:mm:ss"), fec.ToString("yyyy-MM-dd"), "CONTRATO")
         insert_cuenta("121", fec.ToString("yyyy-MM-dd"), hora.ToString("HH:mm:ss"), "CARGO", iddin, r("capital"))
 
         Using cn As NpgsqlConnection = New NpgsqlConnection(driver())

@@ -407,7 +407,7 @@ Public Class procesar
         Dim sHora As String = fecha.ToString("HH:mm:ss")
         Dim sFecha As String = hora.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
-        Dim dinero As String = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), CInt(r("contrato")), 0, referencia, sHora, sFecha, "CONTRATO")
+        Dim dinero As Integer = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), CInt(r("contrato")), 0, referencia, sHora, sFecha, "CONTRATO")
 
         insert_cuenta("121", hora.ToString("yyyy-MM-dd"), fecha.ToString("HH:mm:ss"), "CARGO", dinero, r("capital"))
 
