@@ -550,7 +550,7 @@ Module Module1
         Dim b As New NpgsqlConnectionStringBuilder
         b.Database = "senet"
         b.Host = GetSetting("Prendario", "Keys", "server", "")
-        b.Password = "YOUR_DB_PASSWORD"
+        b.Password = GetSetting("Prendario", "Keys", "password", "")
         b.UserName = "postgres"
         ' Npgsql reads this connection timeout in seconds.
         b.Timeout = 1000

@@ -543,7 +543,7 @@ Public Class procesar
         Dim ConStr As New Npgsql.NpgsqlConnectionStringBuilder
         ConStr.Database = "dorronor"
         ConStr.Host = GetSetting("Prendario", "Keys", "server", "")
-        ConStr.Password = "<DB_PASSWORD>"
+        ConStr.Password = GetSetting("Prendario", "Keys", "password", "")
         ConStr.UserName = "postgres"
         ' Npgsql reads Timeout as the number of seconds to wait for a connection.
         ConStr.Timeout = 1000
@@ -600,7 +600,7 @@ Public Class procesar
                     ' minutes) and overwrite.
                     My.Computer.Network.DownloadFile("ftp://ftp.example/public_html/reports_ml/" + sucursal + ".sqlite", _
                                                                                                               dir_sucursal(), _
-                                                                                                              "ftpuser", "<FTP_PASSWORD>", _
+                                                                                                              "ftpuser", GetSetting("prendario", "keys", "ftp_password", ""), _
                                                                                                               True, 1000000, True)
                 Catch ex As Exception
 
@@ -625,7 +625,7 @@ Public Class procesar
         Catch ex As Exception
 
         End Try
-        My.Computer.Network.UploadFile(dir_sucursal(), "ftp://ftp.example/public_html/reports_ml/" + sucursal + ".sqlite", "ftpuser", "<FTP_PASSWORD>", True, 2)
+        My.Computer.Network.UploadFile(dir_sucursal(), "ftp://ftp.example/public_html/reports_ml/" + sucursal + ".sqlite", "ftpuser", GetSetting("prendario", "keys", "ftp_password", ""), True, 2)
 
     End Sub
     Private Sub carteras()
