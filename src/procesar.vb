@@ -588,7 +588,7 @@ Public Class procesar
         Dim sucursal As String = GetSetting("prendario", "keys", "sucursal", "")
         Dim intentos As Integer = 0
 
-        ' Download errors are swallowed by the inner Try, so only backup failures reach the retry
+        ' A failed download returns at once, with no upload, so only backup failures reach the retry
         ' count. After ten retries, eleven attempts in all, the method returns without uploading.
         While (1 = 1)
             Try
@@ -603,7 +603,7 @@ Public Class procesar
                                                                                                               "ftpuser", GetSetting("prendario", "keys", "ftp_password", ""), _
                                                                                                               True, 1000000, True)
                 Catch ex As Exception
-
+                    Exit Sub
                 End Try
 
 
