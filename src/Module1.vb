@@ -162,8 +162,8 @@ Module Module1
         ' failing.
         Dim capital As Double = Val(r("capital").ToString)
 
-        ' The row's referencia goes in unchanged, so it must not already exist in dinero, or the
-        ' id lookup may return another row's id.
+        ' The row's referencia goes in unchanged. If dinero already holds it, the id lookup still
+        ' takes this row, the newest one.
         Dim iddin As Integer = insert_dinero(0, capital, "COBRO DE REMANENTE", "REMANENTE", r("contrato").ToString, 0, refx, hr, fech, "NO")
         insert_cuenta("633R", fech, hr, "CARGO", iddin, capital)
 
@@ -196,7 +196,7 @@ Module Module1
         iva = capital - int
 
 
-        ' The same unique-referencia rule applies as in procesaRemanente.
+        ' The referencia goes in unchanged, as in procesaRemanente.
         Dim iddin As Integer = insert_dinero(capital, 0, "REIMPRESION", "REIMPRESION", r("contrato").ToString, 0, refx, hr, fech, "NO")
         insert_cuenta("621R", fech, hr, "ABONO", iddin, int)
         insert_cuenta("621", fech, hr, "ABONO", iddin, iva)
@@ -215,7 +215,7 @@ Module Module1
 
         Dim refx As String = r("referencia").ToString
 
-        ' The same unique-referencia rule applies as in procesaRemanente.
+        ' The referencia goes in unchanged, as in procesaRemanente.
         Dim iddin As Integer = insert_dinero(0, Val(r("capital")), r("concepto"), r("operacion"), 0, 0, refx, hr, fech, "NO")
         insert_cuenta("100", fech, hr, "CARGO", iddin, Val(r("capital")))
     End Sub
@@ -231,7 +231,7 @@ Module Module1
 
         Dim refx As String = r("referencia").ToString
 
-        ' The same unique-referencia rule applies as in procesaRemanente.
+        ' The referencia goes in unchanged, as in procesaRemanente.
         Dim iddin As Integer = insert_dinero(r("capital").ToString, 0, "ABONO A CAPITAL", "ABONO", r("contrato").ToString, 0, refx, hr, fech, "NO")
         insert_cuenta("121", fech, hr, "ABONO", iddin, r("capital").ToString)
 
@@ -454,7 +454,7 @@ Module Module1
 
         Dim monto As Double = 0
 
-        ' The total includes capital, while the ledger lines below cover the other seven parts.
+        ' Each part of the total, capital included, gets its own ledger line below.
         monto = r("capital") + r("interes") + r("almacenaje") + r("int_mor") + r("alm_mor") + r("penalizacion") + r("iva") + r("red")
 
         Dim iddin As Integer = insert_dinero(monto, 0, r("concepto"), r("operacion"), r("contrato"), 0, refx, hr, fech, "CONTRATO")
@@ -471,6 +471,7 @@ Module Module1
             End Using
         End Using
 
+        insert_cuenta("121", fech, hr, "ABONO", iddin, r("capital"))
         insert_cuenta("621", fech, hr, "ABONO", iddin, r("iva"))
         insert_cuenta("631", fech, hr, "ABONO", iddin, r("interes"))
         insert_cuenta("631A", fech, hr, "ABONO", iddin, r("almacenaje"))
@@ -508,7 +509,7 @@ Module Module1
     ''' Sales, redemptions, renewals, surplus and till funding pass their amount as cargo. Loans,
     ''' expenses, closing and discounts pass it as abono.
     ''' </summary>
-    Private Function insert_dinero(ByVal cargo As Double, ByVal abono As Double, ByVal concepto As String, ByVal operacion As String, ByVal contrato As Integer, ByVal prenda As String, ByVal refx As String, ByVal hora As String, ByVal fecha As String, ByVal doc As String) As Integer
+    Private Function insert_dinero(ByVal cargo As Double, ByVal abono As Double, ByVal concepto As String, ByVal operacion As String, ByVal contrato As Integer, ByVal prenda As Integer, ByVal refx As String, ByVal hora As String, ByVal fecha As String, ByVal doc As String) As Integer
         Dim iddin As Integer = 0
 
         Using cn As NpgsqlConnection = New NpgsqlConnection(driver())
@@ -524,7 +525,7 @@ Module Module1
                 cm.Parameters.AddWithValue("@concepto", concepto)
                 cm.Parameters.AddWithValue("@operacion", operacion)
                 cm.Parameters.AddWithValue("@cont", contrato)
-                cm.Parameters.AddWithValue("@prenda", 0)
+                cm.Parameters.AddWithValue("@prenda", prenda)
                 cm.Parameters.AddWithValue("@ref", refx)
                 cm.Parameters.AddWithValue("@hora", hora)
                 cm.Parameters.AddWithValue("@doc", doc)
@@ -534,8 +535,8 @@ Module Module1
                 ' The insert's parameters stay on the command, so this lookup reuses @ref. The new
                 ' row's id is found only through referencia, which is why most callers insert a
                 ' fresh GUID and rewrite referencia afterwards. If several rows share the value,
-                ' ExecuteScalar returns the id from the first row returned.
-                cm.CommandText = "select id from dinero where referencia = @ref"
+                ' max(id) picks the newest, the row just inserted.
+                cm.CommandText = "select max(id) from dinero where referencia = @ref"
                 cn.Open()
                 iddin = cm.ExecuteScalar
                 cn.Close()

@@ -465,6 +465,7 @@ Public Class procesar
             End Using
         End Using
 
+        insert_cuenta("121", sFecha, sHora, "ABONO", dinero, r("capital"))
         insert_cuenta("621", sFecha, sHora, "ABONO", dinero, r("iva"))
         insert_cuenta("631", sFecha, sHora, "ABONO", dinero, r("interes"))
         insert_cuenta("631A", sFecha, sHora, "ABONO", dinero, r("almacenaje"))
@@ -502,7 +503,7 @@ Public Class procesar
 
 
     Private Function insert_dinero(ByVal cargo As Double, ByVal abono As Double, ByVal concepto As String, _
-                                   ByVal operacion As String, ByVal contrato As Integer, ByVal prenda As String, _
+                                   ByVal operacion As String, ByVal contrato As Integer, ByVal prenda As Integer, _
                                    ByVal refx As String, ByVal hora As String, ByVal fecha As String, ByVal doc As String) As Integer
 
         Dim id As Integer = 0
@@ -517,7 +518,7 @@ Public Class procesar
                 comand.Parameters.AddWithValue("@concepto", concepto)
                 comand.Parameters.AddWithValue("@operacion", operacion)
                 comand.Parameters.AddWithValue("@cont", contrato)
-                comand.Parameters.AddWithValue("@prenda", 0)
+                comand.Parameters.AddWithValue("@prenda", prenda)
                 comand.Parameters.AddWithValue("@ref", refx)
                 comand.Parameters.AddWithValue("@hora", hora)
                 comand.Parameters.AddWithValue("@doc", doc)
@@ -525,10 +526,10 @@ Public Class procesar
                 comand.ExecuteNonQuery()
                 conn.Close()
 
-                ' The new row is found again by referencia, so refx must be unique in dinero. The
-                ' handlers that pass a fresh Guid rely on this, and the later update replaces the
-                ' Guid. ExecuteScalar returns only the first matching id.
-                comand.CommandText = "select id from dinero where referencia = @ref"
+                ' The new row is found again by referencia. Where refx is already in dinero, max(id)
+                ' picks the newest row, this one. Most handlers pass a fresh Guid, and the later
+                ' update replaces it.
+                comand.CommandText = "select max(id) from dinero where referencia = @ref"
                 conn.Open()
                 id = comand.ExecuteScalar
                 conn.Close()

@@ -105,40 +105,40 @@ Public Class ProgramTests
     Public Sub PostsEveryKindByItsOperacionAndEmptiesTheTill(kind As String)
         Prepare(kind,
             Row("NUEVO", "N1", 7, 0, 1000),
-            Row("REFRENDO", "x", 7, 0, 0, 100, 16),
+            Row("REFRENDO", "x", 7, 0, 300, 100, 16),
             Row("VENTA", "x", 0, 33, 500, 50, 8),
             Row("SOBRANTE", "x", 0, 0, 20),
             Row("CIERRE DE CAJA", "x", 0, 0, 3000),
             Row("DOTACION DE CAJA", "x", 0, 0, 2000),
             Row("INICIO DE CAJA", "x", 0, 0, 1500),
-            Row("ABONO", "A1", 7, 0, 200),
+            Row("ABONO", "7", 7, 0, 200),
             Row("GASTO EN EFECTIVO", "G1", 0, 0, 30),
             Row("GASTO", "G2", 0, 0, 40),
             Row("DESCUENTO", "x", 0, 33, 50),
             Row("REIMPRESION", "R1", 7, 0, 116),
-            Row("DESEMPEÑO", "x", 7, 0, 1000, 60, 9.6),
+            Row("DESEMPEÑO", "x", 7, 34, 1000, 60, 9.6),
             Row("REMANENTE", "M1", 7, 0, 70))
         Start()
 
-        ' Each money row: cargo, abono, referencia (- for a GUID), its number of ledger lines and
-        ' those that are not zero.
+        ' Each money row: cargo, abono, referencia (- for a GUID), prenda, its number of ledger lines
+        ' and those that are not zero. ABONO's referencia is already REFRENDO's.
         Assert.Equal(String.Join(vbLf,
-            "NUEVO 0.00 1000.00 N1 1: 121 CARGO 1000.00",
-            "REFRENDO 116.00 0.00 7 7: 621 ABONO 16.00, 631 ABONO 100.00",
-            "VENTA 558.00 0.00 33 8: 121 ABONO 500.00, 621 ABONO 8.00, 633 ABONO 50.00",
-            "SOBRANTE 20.00 0.00 - 1: SOBRANTE ABONO 20.00",
-            "CIERRE DE CAJA 0.00 3000.00 - 1: 111 CARGO 3000.00",
-            "DOTACION DE CAJA 2000.00 0.00 - 1: DOTACION ABONO 2000.00",
-            "INICIO DE CAJA 1500.00 0.00 - 0: ",
-            "ABONO 200.00 0.00 A1 1: 121 ABONO 200.00",
-            "GASTO EN EFECTIVO 0.00 30.00 G1 1: 100 CARGO 30.00",
-            "GASTO 0.00 40.00 G2 1: 100 CARGO 40.00",
-            "DESCUENTO 0.00 -50.00 - 1: DESCUENTO CARGO -50.00",
-            "REIMPRESION 116.00 0.00 R1 2: 621 ABONO 16.00, 621R ABONO 100.00",
-            "DESEMPEÑO 1069.60 0.00 7 8: 121 ABONO 1000.00, 621 ABONO 9.60, 632 ABONO 60.00",
-            "REMANENTE 0.00 70.00 M1 1: 633R CARGO 70.00"),
+            "NUEVO 0.00 1000.00 N1 0 1: 121 CARGO 1000.00",
+            "REFRENDO 416.00 0.00 7 0 8: 121 ABONO 300.00, 621 ABONO 16.00, 631 ABONO 100.00",
+            "VENTA 558.00 0.00 33 33 8: 121 ABONO 500.00, 621 ABONO 8.00, 633 ABONO 50.00",
+            "SOBRANTE 20.00 0.00 - 0 1: SOBRANTE ABONO 20.00",
+            "CIERRE DE CAJA 0.00 3000.00 - 0 1: 111 CARGO 3000.00",
+            "DOTACION DE CAJA 2000.00 0.00 - 0 1: DOTACION ABONO 2000.00",
+            "INICIO DE CAJA 1500.00 0.00 - 0 0: ",
+            "ABONO 200.00 0.00 7 0 1: 121 ABONO 200.00",
+            "GASTO EN EFECTIVO 0.00 30.00 G1 0 1: 100 CARGO 30.00",
+            "GASTO 0.00 40.00 G2 0 1: 100 CARGO 40.00",
+            "DESCUENTO 0.00 -50.00 - 33 1: DESCUENTO CARGO -50.00",
+            "REIMPRESION 116.00 0.00 R1 0 2: 621 ABONO 16.00, 621R ABONO 100.00",
+            "DESEMPEÑO 1069.60 0.00 7 34 8: 121 ABONO 1000.00, 621 ABONO 9.60, 632 ABONO 60.00",
+            "REMANENTE 0.00 70.00 M1 0 1: 633R CARGO 70.00"),
             Psql("select d.operacion || ' ' || d.cargo || ' ' || d.abono || ' ' || case when length(d.referencia) = 36 then '-' else d.referencia end " &
-                 "|| ' ' || count(c.cuenta) || ': ' || coalesce(string_agg(c.cuenta || ' ' || c.tipo || ' ' || c.importe, ', ' order by c.cuenta) filter (where c.importe <> 0), '') " &
+                 "|| ' ' || d.prenda || ' ' || count(c.cuenta) || ': ' || coalesce(string_agg(c.cuenta || ' ' || c.tipo || ' ' || c.importe, ', ' order by c.cuenta) filter (where c.importe <> 0), '') " &
                  "from dinero d left join cuentas c on c.doc = d.id::text group by d.id order by d.id;"))
         Assert.Equal("CAJA 2026-12-14 10:30:00 2026-12-14 10:30:00",
             Psql("select distinct usuario || ' ' || d.fecha || ' ' || d.hora || ' ' || c.fecha || ' ' || c.hora from dinero d join cuentas c on c.doc = d.id::text;"))
