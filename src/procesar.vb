@@ -222,14 +222,11 @@ Public Class procesar
     End Sub
     Private Sub procesa_gasto(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        ' Here and in each handler that follows, fecha holds the hora column and hora holds the
-        ' fecha column. sHora and sFecha still take the time from the hora column and the date
-        ' from the fecha column.
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = r("referencia").ToString
 
         Dim dinero As Integer = insert_dinero(0, Val(r("capital")), r("concepto"), r("operacion"), 0, 0, referencia, sHora, sFecha, "NO")
@@ -239,11 +236,11 @@ Public Class procesar
     Private Sub procesa_Abono(ByVal r As DataRow)
 
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = r("referencia").ToString
 
         Dim dinero As Integer = insert_dinero(r("capital").ToString, 0, "ABONO A CAPITAL", "ABONO", CInt(r("contrato").ToString), 0, referencia, sHora, sFecha, "NO")
@@ -252,11 +249,11 @@ Public Class procesar
     End Sub
     Private Sub procesaDescuento(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
 
         ' A discount is written as a negative abono and a negative CARGO. A capital of 50 gives an
@@ -269,11 +266,11 @@ Public Class procesar
 
     Private Sub procesaCierre(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
 
         ' The closing amount goes to account 111 as a CARGO, which carteras later nets against the
@@ -283,11 +280,11 @@ Public Class procesar
     End Sub
     Private Sub procesaInicio(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
 
         ' Only the dinero row is written; an opening gets no cuentas entry.
@@ -296,11 +293,11 @@ Public Class procesar
     End Sub
     Private Sub procesaDotacion(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
 
         Dim dinero As Integer = insert_dinero(r("capital"), 0, r("concepto"), r("operacion"), 0, 0, referencia, sHora, sFecha, "NO")
@@ -308,11 +305,11 @@ Public Class procesar
     End Sub
     Private Sub procesaSobrante(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
 
         Dim dinero As Integer = insert_dinero(r("capital"), 0, r("concepto"), r("operacion"), 0, 0, referencia, sHora, sFecha, "NO")
@@ -320,11 +317,11 @@ Public Class procesar
     End Sub
     Private Sub procesaVenta(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
         Dim total As Double = 0
         ' Each summand is posted below as its own ABONO, so the dinero cargo equals the sum of the
@@ -361,11 +358,11 @@ Public Class procesar
     End Sub
     Private Sub procesaDesempenio(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
         Dim total As Double = 0
         ' Each summand is posted below as its own ABONO, so the dinero cargo equals the sum of the
@@ -401,15 +398,15 @@ Public Class procesar
     End Sub
     Private Sub procesaNuevo(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
         Dim dinero As Integer = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), CInt(r("contrato")), 0, referencia, sHora, sFecha, "CONTRATO")
 
-        insert_cuenta("121", hora.ToString("yyyy-MM-dd"), fecha.ToString("HH:mm:ss"), "CARGO", dinero, r("capital"))
+        insert_cuenta("121", fecha.ToString("yyyy-MM-dd"), hora.ToString("HH:mm:ss"), "CARGO", dinero, r("capital"))
 
         Using con As New Npgsql.NpgsqlConnection(driver())
             Using com As New Npgsql.NpgsqlCommand
@@ -439,11 +436,11 @@ Public Class procesar
     Private Sub ProcesaRefrendo(ByVal r As DataRow)
         ListBox1.Items.Add("Insertando: " + r("operacion").ToString + " " + r("referencia").ToString)
 
-        Dim fecha As Date = CDate(r("hora").ToString)
-        Dim hora As Date = CDate(r("fecha").ToString)
+        Dim hora As Date = CDate(r("hora").ToString)
+        Dim fecha As Date = CDate(r("fecha").ToString)
 
-        Dim sHora As String = fecha.ToString("HH:mm:ss")
-        Dim sFecha As String = hora.ToString("yyyy-MM-dd")
+        Dim sHora As String = hora.ToString("HH:mm:ss")
+        Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
         Dim total As Double = 0
         total = r("capital") + r("interes") + r("almacenaje") + _
