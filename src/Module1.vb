@@ -139,8 +139,7 @@ Module Module1
         Dim pr As Process = New Process
         ' GetSetting reads the VB registry settings, whose key names are not case-sensitive, so
         ' "prendario" and "Prendario" are the same section. An empty pren_send makes Start throw.
-        Dim rr As String = GetSetting("prendario", "keys", "pren_send", "")
-        pr.StartInfo.FileName = rr
+        pr.StartInfo.FileName = GetSetting("prendario", "keys", "pren_send", "")
         pr.StartInfo.Arguments = "SEND"
         pr.Start()
 
@@ -285,7 +284,7 @@ Module Module1
 
 
         ' Opening the till records only the money row, with no ledger line.
-        Dim iddin As Integer = insert_dinero(r("capital"), 0, r("concepto"), r("operacion"), 0, 0, refx, hr, fech, "NO")
+        insert_dinero(r("capital"), 0, r("concepto"), r("operacion"), 0, 0, refx, hr, fech, "NO")
     End Sub
 
     Private Sub procesaDotacion(ByVal r As DataRow)

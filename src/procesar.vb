@@ -288,7 +288,7 @@ Public Class procesar
         Dim referencia As String = Guid.NewGuid.ToString
 
         ' Only the dinero row is written; an opening gets no cuentas entry.
-        Dim dinero As Integer = insert_dinero(r("capital"), 0, r("concepto"), r("operacion"), 0, 0, referencia, sHora, sFecha, "NO")
+        insert_dinero(r("capital"), 0, r("concepto"), r("operacion"), 0, 0, referencia, sHora, sFecha, "NO")
 
     End Sub
     Private Sub procesaDotacion(ByVal r As DataRow)
@@ -553,7 +553,6 @@ Public Class procesar
         Dim path As String
 
         path = GetSetting("Prendario", "keys", "home", "")
-        Dim sucursal As String = GetSetting("prendario", "keys", "sucursal", "")
 
 
         path = My.Computer.FileSystem.CombinePath(path, Environment.UserName.ToUpper)
