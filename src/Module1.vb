@@ -184,20 +184,20 @@ Module Module1
 
         Dim capital As Double = Val(r("capital").ToString)
 
-        Dim int As Double
+        Dim cantidad As Double
 
 
         ' Capital is split into a net part and a tax part. With iva set to 1.16, a capital of 116
         ' gives 100 to 621R and 16 to 621. An empty or non-numeric setting makes CDbl throw.
-        int = capital / iva
+        cantidad = capital / iva
 
 
-        iva = capital - int
+        iva = capital - cantidad
 
 
         ' The referencia goes in unchanged, as in procesaRemanente.
         Dim iddin As Integer = insert_dinero(capital, 0, "REIMPRESION", "REIMPRESION", r("contrato").ToString, 0, refx, hr, fech, "NO")
-        insert_cuenta("621R", fech, hr, "ABONO", iddin, int)
+        insert_cuenta("621R", fech, hr, "ABONO", iddin, cantidad)
         insert_cuenta("621", fech, hr, "ABONO", iddin, iva)
 
 
