@@ -163,7 +163,7 @@ Module Module1
 
         ' The row's referencia goes in unchanged. If dinero already holds it, the id lookup still
         ' takes this row, the newest one.
-        Dim iddin As Integer = insert_dinero(0, capital, "COBRO DE REMANENTE", "REMANENTE", r("contrato").ToString, 0, refx, hr, fech, "NO")
+        Dim iddin As Integer = insert_dinero(0, capital, "COBRO DE REMANENTE", "REMANENTE", r("contrato"), 0, refx, hr, fech, "NO")
         insert_cuenta("633R", fech, hr, "CARGO", iddin, capital)
 
     End Sub
@@ -196,7 +196,7 @@ Module Module1
 
 
         ' The referencia goes in unchanged, as in procesaRemanente.
-        Dim iddin As Integer = insert_dinero(capital, 0, "REIMPRESION", "REIMPRESION", r("contrato").ToString, 0, refx, hr, fech, "NO")
+        Dim iddin As Integer = insert_dinero(capital, 0, "REIMPRESION", "REIMPRESION", r("contrato"), 0, refx, hr, fech, "NO")
         insert_cuenta("621R", fech, hr, "ABONO", iddin, cantidad)
         insert_cuenta("621", fech, hr, "ABONO", iddin, iva)
 
@@ -231,8 +231,8 @@ Module Module1
         Dim refx As String = r("referencia").ToString
 
         ' The referencia goes in unchanged, as in procesaRemanente.
-        Dim iddin As Integer = insert_dinero(r("capital").ToString, 0, "ABONO A CAPITAL", "ABONO", r("contrato").ToString, 0, refx, hr, fech, "NO")
-        insert_cuenta("121", fech, hr, "ABONO", iddin, r("capital").ToString)
+        Dim iddin As Integer = insert_dinero(r("capital"), 0, "ABONO A CAPITAL", "ABONO", r("contrato"), 0, refx, hr, fech, "NO")
+        insert_cuenta("121", fech, hr, "ABONO", iddin, r("capital"))
 
 
     End Sub

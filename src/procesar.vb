@@ -194,7 +194,7 @@ Public Class procesar
         Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = r("referencia").ToString
         Dim capital As Double = Val(r("capital").ToString)
-        Dim dinero As Integer = insert_dinero(0, capital, "COBRO DE REMANENTE", "REMANENTE", CInt(r("contrato").ToString), 0, referencia, sHora, sFecha, "NO")
+        Dim dinero As Integer = insert_dinero(0, capital, "COBRO DE REMANENTE", "REMANENTE", r("contrato"), 0, referencia, sHora, sFecha, "NO")
         insert_cuenta("633R", sFecha, sHora, "CARGO", dinero, capital)
     End Sub
     Private Sub procesaReimpresion(ByVal r As DataRow)
@@ -215,7 +215,7 @@ Public Class procesar
         ' the factor.
         iva = importe - cantidad
 
-        Dim dinero As Integer = insert_dinero(importe, 0, "REIMPRESION", "REIMPRESION", CInt(r("contrato").ToString), 0, referencia, sHora, sFecha, "NO")
+        Dim dinero As Integer = insert_dinero(importe, 0, "REIMPRESION", "REIMPRESION", r("contrato"), 0, referencia, sHora, sFecha, "NO")
         insert_cuenta("621R", sFecha, sHora, "ABONO", dinero, cantidad)
         insert_cuenta("621", sFecha, sHora, "ABONO", dinero, iva)
 
@@ -243,8 +243,8 @@ Public Class procesar
         Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = r("referencia").ToString
 
-        Dim dinero As Integer = insert_dinero(r("capital").ToString, 0, "ABONO A CAPITAL", "ABONO", CInt(r("contrato").ToString), 0, referencia, sHora, sFecha, "NO")
-        insert_cuenta("121", sFecha, sHora, "ABONO", dinero, r("capital").ToString)
+        Dim dinero As Integer = insert_dinero(r("capital"), 0, "ABONO A CAPITAL", "ABONO", r("contrato"), 0, referencia, sHora, sFecha, "NO")
+        insert_cuenta("121", sFecha, sHora, "ABONO", dinero, r("capital"))
 
     End Sub
     Private Sub procesaDescuento(ByVal r As DataRow)
@@ -404,7 +404,7 @@ Public Class procesar
         Dim sHora As String = hora.ToString("HH:mm:ss")
         Dim sFecha As String = fecha.ToString("yyyy-MM-dd")
         Dim referencia As String = Guid.NewGuid.ToString
-        Dim dinero As Integer = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), CInt(r("contrato")), 0, referencia, sHora, sFecha, "CONTRATO")
+        Dim dinero As Integer = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), r("contrato"), 0, referencia, sHora, sFecha, "CONTRATO")
 
         insert_cuenta("121", fecha.ToString("yyyy-MM-dd"), hora.ToString("HH:mm:ss"), "CARGO", dinero, r("capital"))
 
