@@ -406,7 +406,7 @@ Public Class procesar
         Dim referencia As String = Guid.NewGuid.ToString
         Dim dinero As Integer = insert_dinero(0, r("capital"), r("concepto"), r("operacion"), r("contrato"), 0, referencia, sHora, sFecha, "CONTRATO")
 
-        insert_cuenta("121", fecha.ToString("yyyy-MM-dd"), hora.ToString("HH:mm:ss"), "CARGO", dinero, r("capital"))
+        insert_cuenta("121", sFecha, sHora, "CARGO", dinero, r("capital"))
 
         Using con As New Npgsql.NpgsqlConnection(driver())
             Using com As New Npgsql.NpgsqlCommand
